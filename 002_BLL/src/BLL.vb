@@ -111,3 +111,44 @@ Public Class Logs
   End Function
 
 End Class
+
+Public Class Topics
+
+#Region "Properties"
+
+  Private Topic As New DAL.Topics
+
+  Public Property ID As Integer
+  Public Property CategoryID As Integer
+  Public Property AuthorUserID As String
+  Public Property AuthorName As String
+  Public Property Title As String
+  Public Property Summary As String
+  Public Property KeyWord As String
+  Public Property Body As String
+  Public Property AddDate As Date
+  Public Property UpDate As Object
+  Public Property ViewCounter As Integer
+  Public Property FinalRate As Integer
+
+#End Region
+
+#Region "Methods"
+
+  Public Function GetAllAvtiveTopics() As DataSet
+    Return Topic.GetAllAvtiveTopics()
+  End Function
+
+#End Region
+
+End Class
+
+Public Class Users
+
+  Dim User As New DAL.Users
+
+  Public Function GetUsers() As DataSet
+    Return User.GetUsers
+  End Function
+
+End Class

@@ -57,7 +57,7 @@ Public Class DALBase
     ''' The caller owns the returned reader and must close it. Because of
     ''' CommandBehavior.CloseConnection, closing the reader also closes this connection.
     ''' </summary>
-    Public Function ExecuteReader(ByVal commandType As CommandType, ByVal commandText As String, ByVal commandParameters() As SqlParameter) As SqlDataReader
+    Public Function ExecuteReader(ByVal commandType As CommandType, ByVal commandText As String, ByVal ParamArray commandParameters() As SqlParameter) As SqlDataReader
         Dim sqlConnection As New SqlConnection(ConnectionString)
         Dim sqlCommand As New SqlCommand
         sqlCommand.Connection = sqlConnection
@@ -85,7 +85,7 @@ Public Class DALBase
     ''' <summary>
     ''' Fills one DataTable per result set the command returns.
     ''' </summary>
-    Public Function ExecuteDataset(ByVal commandType As CommandType, ByVal commandText As String, ByVal commandParameters() As SqlParameter) As DataSet
+    Public Function ExecuteDataset(ByVal commandType As CommandType, ByVal commandText As String, ByVal ParamArray commandParameters() As SqlParameter) As DataSet
         Using sqlConnection As New SqlConnection(ConnectionString)
             Dim sqlCommand As New SqlCommand
             sqlCommand.Connection = sqlConnection
@@ -185,7 +185,7 @@ Public Class Categories
     End Function
 
     Public Function GetAllCotegories() As DataSet
-        ' ExecuteDataset takes no ParamArray, so an empty array is passed explicitly.
+        ' An explicit empty array is as good as passing no parameter to the ParamArray.
         Return ExecuteDataset(CommandType.StoredProcedure, "GetAllCotegories", New SqlParameter() {})
     End Function
 

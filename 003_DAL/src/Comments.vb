@@ -95,8 +95,7 @@ Public Class Comments
     End Function
 
     Public Function GetAllCommentByTopicID(ByVal TopicID As Integer) As DataSet
-        ' ExecuteDataset has no ParamArray, so the single parameter is wrapped in an explicit
-        ' array.
+        ' The ParamArray of ExecuteDataset also takes the parameter wrapped in an explicit array.
         Return ExecuteDataset(CommandType.StoredProcedure, "GetAllCommentByTopicID", _
               New SqlParameter() {New SqlParameter("@TopicID", TopicID)})
     End Function
