@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts the SQL Server stand-in once for the whole run, with the schema of 003_DAL, on the port
 ''' that App.config names; puts rows in place with plain SQL, as the site's other parts would.
@@ -6,19 +8,25 @@ Public Module Database
 
   Private Started As Boolean
 
+  ''' <summary>
+  ''' Starts System.Web first, as in a web site: from then on Mono reads the settings from
+  ''' System.Web.dll.config, whichever test runs first.
+  ''' </summary>
   Public Sub Start()
-    SyncLock GetType(Database)
-      If Not Started Then SqlServer.Server.Start({"14330", "Site.sql", "Log.sql"})
-      Started = True
-    End SyncLock
+    If Web.HttpRuntime.Cache Is Nothing OrElse Started Then Return
+    SqlServer.Server.Start({"14330", "Site.sql", "Log.sql"})
+    Started = True
   End Sub
 
   Public Sub Execute(ByVal Sql As String, Optional ByVal Name As String = "defaultconstr")
-    Start()
     Using Connection As New SqlConnection(ConfigurationManager.ConnectionStrings(Name).ConnectionString)
       Connection.Open()
       Call New SqlCommand(Sql, Connection).ExecuteNonQuery()
     End Using
   End Sub
+
+  Public Function Column(ByVal Rows As IEnumerable, ByVal Name As String) As String()
+    Return Rows.Cast(Of Object).Select(Function(Row) CStr(Row(Name))).ToArray()
+  End Function
 
 End Module

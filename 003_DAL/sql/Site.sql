@@ -16,9 +16,9 @@ CREATE TABLE Topics (
   TopicCategoryID INT NOT NULL,
   TopicAuthorUserID NVARCHAR(128) NOT NULL,
   TopicTitle NVARCHAR(200) NOT NULL,
-  TopicSummary NVARCHAR(1000) NULL,
-  TopicKeyWord NVARCHAR(200) NULL,
-  TopicBody NVARCHAR(MAX) NULL,
+  TopicSummary NVARCHAR(1000) NOT NULL,
+  TopicKeyWord NVARCHAR(200) NOT NULL,
+  TopicBody NVARCHAR(MAX) NOT NULL,
   TopicAddDate DATETIME NOT NULL,
   TopicUpDate DATETIME NULL,
   TopicViewCounter INT NOT NULL,
@@ -107,7 +107,7 @@ GO
 
 -- A new topic is active (TopicStatus 1) from the start; UpdateTopicStatus with 0 hides it.
 CREATE PROCEDURE AddNewTopic @TopicCategoryID INT, @TopicAuthorUserID NVARCHAR(128), @TopicTitle NVARCHAR(200),
-  @TopicSummary NVARCHAR(1000) = NULL, @TopicKeyWord NVARCHAR(200) = NULL, @TopicBody NVARCHAR(MAX) = NULL
+  @TopicSummary NVARCHAR(1000), @TopicKeyWord NVARCHAR(200), @TopicBody NVARCHAR(MAX)
 AS
 INSERT INTO Topics (TopicCategoryID, TopicAuthorUserID, TopicTitle, TopicSummary, TopicKeyWord, TopicBody,
   TopicAddDate, TopicViewCounter, TopicTotalRate, TopicCountRate, TopicStatus)
@@ -123,7 +123,7 @@ AS
 UPDATE Topics SET TopicViewCounter = TopicViewCounter + 1 WHERE TopicID = @TopicID;
 GO
 CREATE PROCEDURE UpdateTopic @TopicID INT, @TopicCategoryID INT, @TopicTitle NVARCHAR(200),
-  @TopicSummary NVARCHAR(1000) = NULL, @TopicKeyWord NVARCHAR(200) = NULL, @TopicBody NVARCHAR(MAX) = NULL
+  @TopicSummary NVARCHAR(1000), @TopicKeyWord NVARCHAR(200), @TopicBody NVARCHAR(MAX)
 AS
 UPDATE Topics SET TopicCategoryID = @TopicCategoryID, TopicTitle = @TopicTitle, TopicSummary = @TopicSummary,
   TopicKeyWord = @TopicKeyWord, TopicBody = @TopicBody, TopicUpDate = GETDATE()
