@@ -13,7 +13,8 @@ Public Module Database
   ''' System.Web.dll.config, whichever test runs first.
   ''' </summary>
   Public Sub Start()
-    If Web.HttpRuntime.Cache Is Nothing OrElse Started Then Return
+    If Started Then Return
+    Dim Cache = Web.HttpRuntime.Cache
     SqlServer.Server.Start({"14330", "Site.sql", "Log.sql"})
     Started = True
   End Sub

@@ -60,27 +60,34 @@ Public Module Server
   End Sub
 
   ''' <summary>
-  ''' Reads each request, packets joined up to the one marked last, and sends its answer.
+  ''' Reads each request, packets joined up to the one marked last, and sends its answer, until
+  ''' the client goes.
   ''' </summary>
   Private Sub Serve(ByVal Client As Net.Sockets.TcpClient)
     Using Client
-      Dim Stream = Client.GetStream()
-      Dim Header(7) As Byte
-      Do
-        Dim Message As New MemoryStream
-        Do
-          If Not Fill(Stream, Header) Then Return
-          Dim Data((Header(2) * 256 + Header(3)) - 9) As Byte
-          If Not Fill(Stream, Data) Then Return
-          Message.Write(Data, 0, Data.Length)
-        Loop Until (Header(1) And 1) = 1
-        Dim Reply As New MemoryStream
-        SyncLock Db
-          Answer(Header(0), Message.ToArray(), New BinaryWriter(Reply, Encoding.Unicode))
-        End SyncLock
-        Send(Stream, Reply.ToArray())
-      Loop
+      Try
+        Converse(Client.GetStream())
+      Catch ex As IOException
+      End Try
     End Using
+  End Sub
+
+  Private Sub Converse(ByVal Stream As Stream)
+    Dim Header(7) As Byte
+    Do
+      Dim Message As New MemoryStream
+      Do
+        If Not Fill(Stream, Header) Then Return
+        Dim Data((Header(2) * 256 + Header(3)) - 9) As Byte
+        If Not Fill(Stream, Data) Then Return
+        Message.Write(Data, 0, Data.Length)
+      Loop Until (Header(1) And 1) = 1
+      Dim Reply As New MemoryStream
+      SyncLock Db
+        Answer(Header(0), Message.ToArray(), New BinaryWriter(Reply, Encoding.Unicode))
+      End SyncLock
+      Send(Stream, Reply.ToArray())
+    Loop
   End Sub
 
   Private Function Fill(ByVal Stream As Stream, ByVal Buffer() As Byte) As Boolean
@@ -142,7 +149,7 @@ Public Module Server
           If Type = &H1 Then
             Run(New String(Request.ReadChars((Data.Length - Request.BaseStream.Position) \ 2)), Nothing, Out, &HFD)
           Else
-            Call Execute(Request, Out)
+            Execute(Request, Out)
           End If
           Done(Out, Final, 0, 0, 0)
         Catch ex As Exception
