@@ -13,9 +13,8 @@ Public Module Server
   Private ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
   Private Class Procedure
-    Public Name As String
     Public Parameters As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Public Body As String
+    Public Statements As String()
   End Class
 
   Public Sub Main(ByVal args() As String)
@@ -36,13 +35,13 @@ Public Module Server
       For Each Batch In Regex.Split(Text, "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
         Dim M = Regex.Match(Batch, "^\s*CREATE\s+PROC(?:EDURE)?\s+(?:dbo\.)?(\w+)(.*?)\bAS\b(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
         If M.Success Then
-          Dim P As New Procedure With {.Name = M.Groups(1).Value, .Body = M.Groups(3).Value}
+          Dim P As New Procedure With {.Statements = Statements(M.Groups(3).Value)}
           For Each Declared As Match In Regex.Matches(M.Groups(2).Value, "(@\w+)[^,=]*(?:=\s*([^,]+?)\s*)?(?:,|$)")
             P.Parameters(Declared.Groups(1).Value) = If(Declared.Groups(2).Success, Declared.Groups(2).Value, Nothing)
           Next
-          Procedures(P.Name) = P
+          Procedures(M.Groups(1).Value) = P
         Else
-          Run(Batch, Nothing, New BinaryWriter(New MemoryStream), &HFD)
+          Run(Statements(Batch), Nothing, New BinaryWriter(New MemoryStream), &HFD)
         End If
       Next
     Next
@@ -129,14 +128,14 @@ Public Module Server
       Case &H10 ' LOGIN7: any login is taken
         Out.Write(CByte(&HE3))
         Out.Write(CShort(3 + 2 * "master".Length))
-        Out.Write(New Byte() {1, CByte("master".Length)})
-        Out.Write("master".ToCharArray())
+        Out.Write(CByte(1))
+        WriteName(Out, "master")
         Out.Write(CByte(0))
         Out.Write(New Byte() {&HE3, 8, 0, 7, 5})
         Out.Write(Collation)
         Out.Write(CByte(0))
-        Out.Write(New Byte() {&HAD, 10 + 2 * "SqlServer".Length, 0, 1, &H74, 0, 0, 4, CByte("SqlServer".Length)})
-        Out.Write("SqlServer".ToCharArray())
+        Out.Write(New Byte() {&HAD, 10 + 2 * "SqlServer".Length, 0, 1, &H74, 0, 0, 4})
+        WriteName(Out, "SqlServer")
         Out.Write(New Byte() {15, 0, 7, &HD0})
         Done(Out, &HFD, 0, 0, 0)
       Case &H6 ' attention
@@ -147,7 +146,7 @@ Public Module Server
         Dim Final As Byte = If(Type = &H1, &HFD, &HFE)
         Try
           If Type = &H1 Then
-            Run(New String(Request.ReadChars((Data.Length - Request.BaseStream.Position) \ 2)), Nothing, Out, &HFD)
+            Run(Statements(New String(Request.ReadChars((Data.Length - Request.BaseStream.Position) \ 2))), Nothing, Out, &HFD)
           Else
             Execute(Request, Out)
           End If
@@ -192,7 +191,7 @@ Public Module Server
         Throw New Exception($"Procedure or function '{Name}' expects parameter '{Declared.Key}', which was not supplied.")
       End If
     Next
-    Run(P.Body, Values, Out, &HFF)
+    Run(P.Statements, Values, Out, &HFF)
   End Sub
 
   ''' <summary>
@@ -235,12 +234,19 @@ Public Module Server
   End Function
 
   ''' <summary>
-  ''' Runs T-SQL statements, each ended by a semicolon, and writes a result set for each SELECT
-  ''' and a row count for the others, each closed by a token of the given kind.
+  ''' Splits T-SQL into its statements, each ended by a semicolon, rewritten for SQLite.
   ''' </summary>
-  Private Sub Run(ByVal Sql As String, ByVal Values As Dictionary(Of String, Object), ByVal Out As BinaryWriter, ByVal Token As Byte)
-    For Each Statement In Sql.Split(";"c).Select(Function(S) S.Trim()).Where(Function(S) S <> "")
-      Using Command As New SqliteCommand(Translate(Statement), Db)
+  Private Function Statements(ByVal Sql As String) As String()
+    Return Sql.Split(";"c).Select(Function(S) S.Trim()).Where(Function(S) S <> "").Select(AddressOf Translate).ToArray()
+  End Function
+
+  ''' <summary>
+  ''' Runs statements, and writes a result set for each SELECT and a row count for the others,
+  ''' each closed by a token of the given kind.
+  ''' </summary>
+  Private Sub Run(ByVal Sql As String(), ByVal Values As Dictionary(Of String, Object), ByVal Out As BinaryWriter, ByVal Token As Byte)
+    For Each Statement In Sql
+      Using Command As New SqliteCommand(Statement, Db)
         If Values IsNot Nothing Then
           For Each Value In Values
             Command.Parameters.AddWithValue(Value.Key, Value.Value)
@@ -267,8 +273,7 @@ Public Module Server
             Out.Write(0)
             Out.Write(CShort(1))
             WriteType(Out, Types(I))
-            Out.Write(CByte(Reader.GetName(I).Length))
-            Out.Write(Reader.GetName(I).ToCharArray())
+            WriteName(Out, Reader.GetName(I))
           Next
           For Each Row In Rows
             Out.Write(CByte(&HD1))
@@ -294,6 +299,14 @@ Public Module Server
     If Top.Success Then Sql = Top.Groups(1).Value & Top.Groups(3).Value & " LIMIT " & Top.Groups(2).Value
     Return Sql
   End Function
+
+  ''' <summary>
+  ''' Writes a name as a B_VARCHAR: its length in characters, then the characters.
+  ''' </summary>
+  Private Sub WriteName(ByVal Out As BinaryWriter, ByVal Name As String)
+    Out.Write(CByte(Name.Length))
+    Out.Write(Name.ToCharArray())
+  End Sub
 
   Private Sub WriteType(ByVal Out As BinaryWriter, ByVal Type As TypeCode)
     Select Case Type
