@@ -76,11 +76,15 @@ Public Class TopicTests
     Dim Kiwi = Add(71, "u7a", "Kiwi")
     Add(71, "u7b", "Fig")
     Add(72, "u7a", "Lime")
+    Add(73, "u7b", "Half [50%] off")
     Topic.AddTopicRate(Kiwi, 4)
     Dim Cache As New CL.Topic
-    Assert.Equal({"Fig", "Kiwi"}, Column(Cache.GetAllAvtiveTopicsByCategoryID(71, "TopicTitle", "ASC"), "TopicTitle"))
+    ' Each call gets a view of its own, which a later call does not change.
+    Dim ByCategory = Cache.GetAllAvtiveTopicsByCategoryID(71, "TopicTitle", "ASC")
     Assert.Equal({"Lime", "Kiwi"}, Column(Cache.GetAllTopicsByUserID("u7a", "TopicTitle", "DESC"), "TopicTitle"))
+    Assert.Equal({"Fig", "Kiwi"}, Column(ByCategory, "TopicTitle"))
     Assert.Equal({"Lime"}, Column(Cache.SearchTopics("lime BODY", "TopicID", ""), "TopicTitle"))
+    Assert.Equal({"Half [50%] off"}, Column(Cache.SearchTopics("[50%]", "TopicID", ""), "TopicTitle"))
 
     Dim Found = Cache.GetTopicByTopicID(Kiwi)
     Assert.Equal(New Object() {"Kiwi", "Cleo", "u7a", 71, 4}, {Found.Title, Found.AuthorName, Found.AuthorUserID, Found.CategoryID, Found.FinalRate})

@@ -42,6 +42,7 @@ Public Class WebTests
       Assert.Equal("ThumbHandler.ashx?w=50&h=40&img=sample.png&path=~/images/&thumb=True", Src)
       Using Thumb = Picture(Src), Full = Picture(Src.Replace("thumb=True", "thumb=False"))
         Assert.Equal(New Drawing.Size(50, 25), Thumb.Size)
+        Assert.Equal(New Drawing.Size(20, 10), Picture(Src.Replace("w=50&h=40", "w=100&h=10")).Size)
         Assert.Equal(New Drawing.Size(200, 100), Full.Size)
         Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg, Thumb.RawFormat)
         Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg, Full.RawFormat)

@@ -39,7 +39,7 @@ Public Class Topic
   End Function
 
   Public Function GetAllAvtiveTopicsByCategoryID(ByVal CategoryID As Integer, ByVal SortBy As String, ByVal SortType As String) As DataView
-    Dim Topics As DataView = GetTopics.Tables(0).DefaultView
+    Dim Topics As New DataView(GetTopics.Tables(0))
     ' CategoryID is an Integer, so it goes into the filter unquoted.
     Topics.RowFilter = $"TopicCategoryID = {CategoryID}"
     ' SortBy must name a column of the table and SortType be empty, ASC or DESC, or setting Sort
@@ -49,7 +49,7 @@ Public Class Topic
   End Function
 
   Public Function GetAllTopicsByUserID(ByVal UserID As String, ByVal SortBy As String, ByVal SortType As String) As DataView
-    Dim Topics As DataView = GetTopics.Tables(0).DefaultView
+    Dim Topics As New DataView(GetTopics.Tables(0))
     ' Doubling single quotes keeps the user ID inside the filter's string literal.
     Topics.RowFilter = $"TopicAuthorUserID = '{Replace(UserID, "'", "''")}'"
     Topics.Sort = $"{SortBy} {SortType}"
@@ -84,9 +84,10 @@ Public Class Topic
   End Function
 
   Public Function SearchTopics(ByVal KeyWord As String, ByVal SortBy As String, ByVal SortType As String) As DataView
-    Dim Topics As DataView = GetTopics.Tables(0).DefaultView
-    ' Quotes are doubled as above, and the keyword may match anywhere in the body.
-    Topics.RowFilter = $"TopicBody LIKE '%{Replace(KeyWord, "'", "''")}%'"
+    Dim Topics As New DataView(GetTopics.Tables(0))
+    ' Quotes are doubled as above, and wildcards and brackets are bracketed to match as themselves;
+    ' the keyword may match anywhere in the body.
+    Topics.RowFilter = $"TopicBody LIKE '%{Text.RegularExpressions.Regex.Replace(Replace(KeyWord, "'", "''"), "[*%[\]]", "[$0]")}%'"
     Topics.Sort = $"{SortBy} {SortType}"
     Return Topics
   End Function

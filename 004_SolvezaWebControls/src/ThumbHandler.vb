@@ -25,8 +25,8 @@ Public Class ThumbHandler
                 Dim wImg As Integer
                 Dim dRatio As Double
 
-                wImg = imageWidth - w
-                hImg = imageHeight - h
+                wImg = imageWidth * h
+                hImg = imageHeight * w
 
                 If hImg > wImg Then
                     dRatio = h / imageHeight
@@ -50,7 +50,10 @@ Public Class ThumbHandler
             response.ContentType = "image/jpeg"
             response.Cache.SetCacheability(System.Web.HttpCacheability.Public)
             response.BufferOutput = False
-            response.OutputStream.Write(imageStream.GetBuffer, 0, imageStream.GetBuffer.Length)
+            response.OutputStream.Write(imageStream.GetBuffer, 0, imageStream.Length)
+            imageStream.Dispose()
+            thumbnailGraph.Dispose()
+            thumbnailBitmap.Dispose()
         Else
             Dim thumbnailBitmap As System.Drawing.Bitmap = New System.Drawing.Bitmap(imageWidth, imageHeight, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             thumbnailBitmap.SetResolution(72, 72)
@@ -65,8 +68,12 @@ Public Class ThumbHandler
             response.ContentType = "image/jpeg"
             response.Cache.SetCacheability(System.Web.HttpCacheability.Public)
             response.BufferOutput = False
-            response.OutputStream.Write(imageStream.GetBuffer, 0, imageStream.GetBuffer.Length)
+            response.OutputStream.Write(imageStream.GetBuffer, 0, imageStream.Length)
+            imageStream.Dispose()
+            thumbnailGraph.Dispose()
+            thumbnailBitmap.Dispose()
         End If
+        importedImage.Dispose()
     End Sub
 
     Public Function ThumbnailCallback() As Boolean

@@ -55,7 +55,7 @@ Public Class ThumbPic
 
                 Dim p As String = System.IO.Path.GetFileName(Me.ImageUrl)
                 Dim d As String = System.IO.Path.GetDirectoryName(Me.ImageUrl) + "\"
-                Me.ImageUrl = String.Format("~/ThumbHandler.ashx?w={0}&h={1}&img={2}&path={3}&thumb={4}", Width.Value, Height.Value, p, d, Me.Thumb)
+                Me.ImageUrl = String.Format("~/ThumbHandler.ashx?w={0}&h={1}&img={2}&path={3}&thumb={4}", Width.Value, Height.Value, HttpUtility.UrlEncode(p), d, Me.Thumb)
             Else
                 Me.ImageUrl = Me.ImageUrl
             End If
