@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Starts the SQL Server stand-in once for the whole run, with the schema of 003_DAL, on the port
+''' Starts the SQL Server stand-in once for the whole run, with the schema in DAL/sql, on the port
 ''' that App.config names; puts rows in place with plain SQL, as the site's other parts would.
 ''' </summary>
 Public Module Database
