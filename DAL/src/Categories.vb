@@ -81,8 +81,7 @@ Public Class Categories
     End Function
 
     Public Function GetAllCotegories() As DataSet
-        ' An explicit empty array is as good as passing no parameter to the ParamArray.
-        Return ExecuteDataset(CommandType.StoredProcedure, "GetAllCotegories", New SqlParameter() {})
+        Return ExecuteDataset(CommandType.StoredProcedure, "GetAllCotegories")
     End Function
 
 End Class

@@ -95,9 +95,8 @@ Public Class Comments
     End Function
 
     Public Function GetAllCommentByTopicID(ByVal TopicID As Integer) As DataSet
-        ' The ParamArray of ExecuteDataset also takes the parameter wrapped in an explicit array.
         Return ExecuteDataset(CommandType.StoredProcedure, "GetAllCommentByTopicID", _
-              New SqlParameter() {New SqlParameter("@TopicID", TopicID)})
+              New SqlParameter("@TopicID", TopicID))
     End Function
 
     ''' <summary>

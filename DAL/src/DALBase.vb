@@ -72,8 +72,7 @@ Public Class DALBase
             Else
                 ShouldiCloseConnectionAfterReaderClose = False
             End If
-            Dim result As SqlDataReader = sqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
-            Return result
+            Return sqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             ' The connection is closed here only on failure; on success it stays open for the
             ' reader.

@@ -5,7 +5,7 @@ Public Class Logs
     Public Function GetLogs() As SqlDataReader
         ' The switch to the log entry stays on this instance for later calls.
         ConnectionString = "defaultconstr_log"
-        Return ExecuteReader(CommandType.StoredProcedure, "GetLogs", New SqlParameter() {})
+        Return ExecuteReader(CommandType.StoredProcedure, "GetLogs")
     End Function
 
 End Class
