@@ -60,9 +60,7 @@ Public Class Topic
   ''' Scans every cached row and returns Nothing when no TopicID matches.
   ''' </summary>
   Public Function GetTopicByTopicID(ByVal TopicID As Integer) As BLL.Topics
-    Dim Tbl As DataSet = GetTopics()
-
-    For Each DR As DataRow In Tbl.Tables(0).Rows
+    For Each DR As DataRow In GetTopics().Tables(0).Rows
       If DR("TopicID") = TopicID Then
         Dim Topic As New BLL.Topics
         Topic.ID = DR("TopicID")
@@ -96,9 +94,8 @@ Public Class Topic
   ''' False for an empty table or when no TopicID matches.
   ''' </summary>
   Public Function TopicExist(ByVal TopicID As Integer) As Boolean
-    Dim Tbl As DataSet = GetTopics()
     Dim Exist As Boolean = False
-    For Each DR As DataRow In Tbl.Tables(0).Rows
+    For Each DR As DataRow In GetTopics().Tables(0).Rows
       If DR("TopicID") = TopicID Then
         Exist = True
         Exit For
