@@ -56,8 +56,6 @@ Public Class ThumbPic
                 Dim p As String = System.IO.Path.GetFileName(Me.ImageUrl)
                 Dim d As String = System.IO.Path.GetDirectoryName(Me.ImageUrl) + "\"
                 Me.ImageUrl = String.Format("~/ThumbHandler.ashx?w={0}&h={1}&img={2}&path={3}&thumb={4}", Width.Value, Height.Value, HttpUtility.UrlEncode(p), d, Me.Thumb)
-            Else
-                Me.ImageUrl = Me.ImageUrl
             End If
         End If
         MyBase.Render(writer)
